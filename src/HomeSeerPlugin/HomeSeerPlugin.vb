@@ -82,6 +82,8 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
         Return Me.Load(GUIGraphicsContext.Skin + "\HomeSeerMain.xml")
     End Function
     Protected Overrides Sub OnClicked(ByVal controlId As Integer, ByVal control As GUIControl, ByVal actionType As Action.ActionType)
+        ' This runs before each handler, so any status text a handler sets stays shown.
+        textStatus.Label =  ""
         If control Is buttonConnect Then
             If (Me.myClient Is Nothing) Then
                 Me.OnButtonConnect()
@@ -95,8 +97,6 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
             ' editor.
             Me.OnVRClick(listVRs.SelectedListItem.Label)
         End If
-        ' This runs after each handler, so any status text a handler set is cleared here.
-        textStatus.Label =  ""
         MyBase.OnClicked(controlId, control, actionType)
     End Sub 'OnClicked
     Protected Overrides Sub OnPageDestroy(ByVal NewWindowId As Integer)
