@@ -42,9 +42,9 @@ Module Program
         Try
             Request = XElement.Parse(Line)
         Catch Problem As Xml.XmlException
-            Return "Not a request: " & Line
+            Return "Not a request"
         End Try
-        If Request.Name <> "Request" Then Return "Not a request: " & Line
+        If Request.Name <> "Request" Then Return "Not a request"
         Dim Known = myCommands.FirstOrDefault(Function(Entry) String.Equals(Entry(1), Request.@VR, StringComparison.OrdinalIgnoreCase))
         If Known Is Nothing Then Return "Unknown command: " & Request.@VR
         Return "Done: " & Known(1)
