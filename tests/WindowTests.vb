@@ -24,7 +24,10 @@ Public Class WindowTests
     ''' <summary>Writes HomeSeer.xml, then creates, initialises and registers both windows and opens the main one.</summary>
     Shared Sub Open(Port As Integer, Optional Limit As String = "*", Optional Translate As XElement = Nothing)
         Dim Settings = <profile><section name="HomeSeer"><entry name="Port"><%= Port %></entry><entry name="Limit"><%= Limit %></entry></section><%= Translate %></profile>
-        Settings.Save(Path.Combine(AppContext.BaseDirectory, "HomeSeer.xml"))
+        ' Moved into place whole, as the listener threads of earlier tests may be reading it.
+        Dim Target = Path.Combine(AppContext.BaseDirectory, "HomeSeer.xml")
+        Settings.Save(Target & ".new")
+        File.Move(Target & ".new", Target, True)
         For Each Window As GUIWindow In {New Plugin.HomeSeerPlugin(), New Plugin.HSPluginConfig()}
             Window.Init()
             GUIWindowManager.Add(Window)

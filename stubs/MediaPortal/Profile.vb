@@ -20,7 +20,10 @@ Namespace Profile
             Dim Value As Integer
             Return If(Integer.TryParse(GetValue(section, entry), Value), Value, defaultValue)
         End Function
-        ''' <summary>Writes the file at once, making it where there is none.</summary>
+        ''' <summary>
+        ''' Writes the file at once, making it where there is none. A whole new file takes the old
+        ''' one's place, so that a reader on the plug-in's listener thread never meets half a file.
+        ''' </summary>
         Public Sub SetValue(section As String, entry As String, value As Object)
             Dim Document = Read()
             Find(Document, section, entry)?.Remove()
@@ -30,7 +33,8 @@ Namespace Profile
                 Document.Root.Add(Part)
             End If
             Part.Add(<entry name=<%= entry %>><%= value %></entry>)
-            Document.Save(myFile)
+            Document.Save(myFile & ".new")
+            File.Move(myFile & ".new", myFile, True)
         End Sub
         Function Read() As XDocument
             Return If(File.Exists(myFile), XDocument.Load(myFile), New XDocument(<profile/>))
