@@ -43,6 +43,9 @@ Public Class FragmentXML
         End If
         Val = CType(myPairs(Index), Pair)
         Val.Second = Info
+        ' Val is a copy of the stored structure, so the changed copy takes its place.
+        Me.myPairs.Add(Val, , Index)
+        Me.myPairs.Remove(Index + 1)
     End Sub
     ''' <summary>
     ''' Collection is 1-based, so a match returns 1 to Count and -1 means absent. Names compare

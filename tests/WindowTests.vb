@@ -108,7 +108,7 @@ Public Class WindowTests
 
     <Fact>
     Sub GroupMenuFiltersTheListAndCancelKeepsIt()
-        Connect("*", Item("A", "a1"), Item("B", "b1"), Item("A", "a2"))
+        Dim Client = Connect("*", Item("A", "a1"), Item("B", "b1"), Item("A", "a2"))
         Shows("a2")
         Menu("2")
         Assert.Equal("1 a1|2 a2", Entries(GUIWindowManager.Render()))
@@ -116,6 +116,10 @@ Public Class WindowTests
         Assert.Equal("1 a1|2 a2", Entries(GUIWindowManager.Render()))
         Menu("1")
         Assert.Equal("1 a1|2 b1|3 a2", Entries(GUIWindowManager.Render()))
+        ' The server closes the connection while the menu is open; the disconnect waits for the choice.
+        Console.SetIn(New Answer("3", AddressOf Client.Close))
+        GUIWindowManager.Press(12)
+        Shows("22 OnButtonDisconnect")
     End Sub
 
     <Fact>
@@ -136,7 +140,7 @@ Public Class WindowTests
         GUIWindowManager.Press(11)
         Send(Server.AcceptTcpClient(), Item("B", "b1"))
         Shows("b1")
-        Assert.Equal("1 B", Menu("back"))
+        Assert.Equal("1 *|2 B", Menu("back"))
         GUIWindowManager.Press(11)
         Assert.Equal("[6982]" & vbLf & "11 -> <-" & vbLf & "21" & vbLf & "22 OnButtonDisconnect" & vbLf, GUIWindowManager.Render())
     End Sub
@@ -146,6 +150,9 @@ Public Class WindowTests
         Dim Closed = Port()
         Server.Stop()
         Open(Closed)
+        GUIWindowManager.Press(11)
+        Assert.Contains("22 Connect failed ", GUIWindowManager.Render())
+        Open(70000)
         GUIWindowManager.Press(11)
         Assert.Contains("22 Connect failed ", GUIWindowManager.Render())
     End Sub
@@ -168,6 +175,23 @@ Public Class WindowTests
         Shows("a2")
         Assert.Equal("1 a1|2 a2", Entries(GUIWindowManager.Render()))
     End Sub
+End Class
+
+''' <summary>A menu answer that runs Before, then waits long enough for a listener that is not kept out to act on it.</summary>
+Class Answer : Inherits TextReader
+    ReadOnly Line As String
+    ReadOnly Before As System.Action
+
+    Sub New(Line As String, Before As System.Action)
+        Me.Line = Line
+        Me.Before = Before
+    End Sub
+
+    Public Overrides Function ReadLine() As String
+        Before()
+        Thread.Sleep(500)
+        Return Line
+    End Function
 End Class
 
 Public Class FragmentXMLTests

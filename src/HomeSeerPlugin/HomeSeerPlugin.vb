@@ -36,6 +36,9 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
     Dim myVRs               As New Collection()
     Dim myRunning           As Boolean =            False
     Dim myCommon            As HSPluginCommon =     Nothing
+    ' Held by the UI thread's handlers and by the listener while it handles a line, so only one of
+    ' them uses the connection, the list and the collections at a time.
+    Dim myLock              As New Object()
 #End Region
 #Region "Functions"
     Public Function Author() As String Implements ISetupForm.Author
@@ -84,24 +87,28 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
     Protected Overrides Sub OnClicked(ByVal controlId As Integer, ByVal control As GUIControl, ByVal actionType As Action.ActionType)
         ' This runs before each handler, so any status text a handler sets stays shown.
         textStatus.Label =  ""
-        If control Is buttonConnect Then
-            If (Me.myClient Is Nothing) Then
-                Me.OnButtonConnect()
-            Else
-                Me.OnButtonDisconnect()
+        SyncLock Me.myLock
+            If control Is buttonConnect Then
+                If (Me.myClient Is Nothing) Then
+                    Me.OnButtonConnect()
+                Else
+                    Me.OnButtonDisconnect()
+                End If
+            ElseIf control Is buttonGroups Then
+                Me.OnGroupClick()
+            ElseIf control Is listVRs Then
+                ' The item label is the command text. It becomes the initial text in the keyboard
+                ' editor.
+                Me.OnVRClick(listVRs.SelectedListItem.Label)
             End If
-        ElseIf control Is buttonGroups Then
-            Me.OnGroupClick()
-        ElseIf control Is listVRs Then
-            ' The item label is the command text. It becomes the initial text in the keyboard
-            ' editor.
-            Me.OnVRClick(listVRs.SelectedListItem.Label)
-        End If
+        End SyncLock
         MyBase.OnClicked(controlId, control, actionType)
     End Sub 'OnClicked
     Protected Overrides Sub OnPageDestroy(ByVal NewWindowId As Integer)
         ' Leaving the window stops the listener loop and closes the socket.
-        Me.OnButtonDisconnect()
+        SyncLock Me.myLock
+            Me.OnButtonDisconnect()
+        End SyncLock
         MyBase.OnPageDestroy(NewWindowId)
     End Sub 'OnPageDestroy
     Protected Overrides Sub OnPageLoad()
@@ -126,12 +133,14 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
             Me.myClient =   New TcpClient(Me.myCommon.Host, Me.myCommon.Port)
             Me.myStream =   Me.myClient.GetStream()
             Me.myWriter =   New StreamWriter(Me.myStream)
-            ' The stream and writer are set up before the listener starts, because the listener
-            ' reads myStream.
+            ' The listener is handed its own reader of this connection's stream, made while the
+            ' stream is open, so it keeps to this connection after a disconnect or a new connect.
             Dim Kicker =    New Thread(AddressOf Me.ThreadListener)
             ' This is set before Start so the listener's loop condition holds on its first check.
             Me.myRunning =  True
-            Kicker.Start()
+            ' A disconnect removed "*", so a new connection adds it back.
+            If (Me.FindGroup("*") = -1) Then Me.myGroups.Add("*")
+            Kicker.Start(New StreamReader(Me.myStream))
             buttonConnect.Label = Me.myCommon("-><-")
             buttonGroups.Visible = True
             textStatus.Label = "OnButtonConnect"
@@ -140,6 +149,9 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
             Me.textStatus.Label =   "Connect failed " + Code
             ' Resetting to Nothing makes the next button click try to connect again.
             Me.myClient =   Nothing
+        Catch Problem As ArgumentOutOfRangeException
+            ' A port outside 0 to 65535, which the settings window accepts.
+            Me.textStatus.Label =   "Connect failed " + Problem.ParamName
         End Try
     End Sub 'OnButtonConnect
     Private Sub OnButtonDisconnect()
@@ -152,7 +164,7 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
         If ((Me.myClient) IsNot Nothing) Then Me.myClient.Close()
         Me.myClient =       Nothing
         listVRs.Clear()
-        ' This also removes "*". Only OnPageLoad adds it back.
+        ' This also removes "*". OnButtonConnect adds it back.
         Me.myGroups.Clear()
         Me.myVRGroup.Clear()
         Me.myVRs.Clear()
@@ -243,48 +255,57 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
         Return CStr(Me.myGroups.Item(Dialog.SelectedLabel + 1))
     End Function
     ''' <summary>
-    ''' Runs on its own thread. Each line from the server is one XML element.
+    ''' Runs on its own thread. Each line from the server is one XML element. Once the UI thread has
+    ''' closed the connection that Given reads, the listener stops without touching the window.
     ''' </summary>
-    Private Sub ThreadListener()
-        Dim Reader =    New StreamReader(Me.myStream)
+    Private Sub ThreadListener(ByVal Given As Object)
+        Dim Reader =    CType(Given, StreamReader)
         Dim Line As String
         While Not (Me.myRunning = False)
             Try
                 Line =      Reader.ReadLine()
-                ' Nothing from ReadLine means the server closed the connection.
-                If Line Is Nothing Then
+                SyncLock Me.myLock
+                    ' The UI thread closed this connection, and may have made another, while the
+                    ' line was read.
+                    If (Reader.BaseStream IsNot Me.myStream) Then Exit While
+                    ' Nothing from ReadLine means the server closed the connection.
+                    If Line Is Nothing Then
+                        textStatus.Label =  ""
+                        Me.OnButtonDisconnect()
+                        Exit While
+                    End If
+                    Dim Top =   New FragmentXML(Line)
+                    Dim Item As GUIListItem
+                    Select Case UCase(Top.Name)
+                        Case "ITEM"
+                            Line =      Top.Find("Group")
+                            If Me.Allowed(Line) Then
+                                ' A group goes into myGroups once. myVRGroup gets one entry per
+                                ' command, repeats included.
+                                If (Me.FindGroup(Line) = -1) Then
+                                    Me.myGroups.Add(Line)
+                                End If
+                                Me.myVRGroup.Add(Line)
+                                Line =      Top.Find("VR")
+                                Item =      New GUIListItem(Line)
+                                Me.myVRs.Add(Item)
+                                Me.listVRs.Add(Item)
+                            End If
+                        Case "RESPONSE"
+                            Me.textStatus.Label =   Top.Find("Status")
+                        Case Else
+                            ' Malformed XML gives an empty Name, which shows as " ?".
+                            Me.textStatus.Label = Top.Name + " ?"
+                    End Select
+                End SyncLock
+            Catch
+                ' Any read error, including from the server closing the stream, clears the status
+                ' and disconnects.
+                SyncLock Me.myLock
+                    If (Reader.BaseStream IsNot Me.myStream) Then Exit While
                     textStatus.Label =  ""
                     Me.OnButtonDisconnect()
-                    Exit While
-                End If
-                Dim Top =   New FragmentXML(Line)
-                Dim Item As GUIListItem
-                Select Case UCase(Top.Name)
-                    Case "ITEM"
-                        Line =      Top.Find("Group")
-                        If Me.Allowed(Line) Then
-                            ' A group goes into myGroups once. myVRGroup gets one entry per
-                            ' command, repeats included.
-                            If (Me.FindGroup(Line) = -1) Then
-                                Me.myGroups.Add(Line)
-                            End If
-                            Me.myVRGroup.Add(Line)
-                            Line =      Top.Find("VR")
-                            Item =      New GUIListItem(Line)
-                            Me.myVRs.Add(Item)
-                            Me.listVRs.Add(Item)
-                        End If
-                    Case "RESPONSE"
-                        Me.textStatus.Label =   Top.Find("Status")
-                    Case Else
-                        ' Malformed XML gives an empty Name, which shows as " ?".
-                        Me.textStatus.Label = Top.Name + " ?"
-                End Select
-            Catch
-                ' Any read error, including from the stream closing, clears the status and
-                ' disconnects.
-                textStatus.Label =  ""
-                Me.OnButtonDisconnect()
+                End SyncLock
             End Try
         End While
         Reader.Close()
