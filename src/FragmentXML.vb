@@ -54,8 +54,8 @@ Public Class FragmentXML
     Private Function Index(ByRef Name As String) As Integer
         Dim Val         As Pair
         Dim Ind         As Integer = 1
-        Dim Mex         As Integer = myPairs.Count()
-        While Ind <= Mex
+        Dim Max         As Integer = myPairs.Count()
+        While Ind <= Max
             Val = CType(myPairs.Item(Ind), Pair)
             If Val.First = Name Then
                 Return Ind

@@ -186,9 +186,9 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
     End Function
     Private Function FindGroup(ByRef Name As String) As Integer
         Dim Index       As Integer = 1
-        Dim Mex         As Integer = Me.myGroups.Count()
+        Dim Max         As Integer = Me.myGroups.Count()
         Dim Item        As String
-        While (Index <= Mex)
+        While (Index <= Max)
             Item =      CStr(Me.myGroups.Item(Index))
             If (Item = Name) Then Return Index
             Index =     (Index + 1)
@@ -211,8 +211,8 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
         Dim Index =     1
         Dim Given =     ""
         Dim Checked =   False
-        Dim Mex =       Me.myVRs.Count()
-        While Index <= Mex
+        Dim Max =       Me.myVRs.Count()
+        While Index <= Max
             Checked =       False
             Given =         CStr(Me.myVRGroup.Item(Index))
             If Selected = "*" Then Checked = True
@@ -242,9 +242,9 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
         Dialog.Reset()
         Dialog.SetHeading("Group")
         Dim Index =     1
-        Dim Mex =       Me.myGroups.Count()
+        Dim Max =       Me.myGroups.Count()
         Dim Group =     ""
-        While Index <= Mex
+        While Index <= Max
             Group =     CStr(Me.myGroups.Item(Index))
             Dialog.Add(Group)
             Index =     (Index + 1)
