@@ -62,7 +62,7 @@ Public Class HSPluginConfig : Inherits GUIWindow
         ' This is a separate HSPluginCommon from the main window's. The main window sees changes
         ' only through its own ConfigLoad after they are saved.
         Me.myCommon =   New HSPluginCommon(Me.GetID)
-        Return Me.Load(GUIGraphicsContext.Skin + "\HomeSeerConfig.xml")
+        Return Me.Load(GUIGraphicsContext.Skin + HSPluginCommon.ConfigSkin)
     End Function
     Protected Overrides Sub OnClicked(ByVal controlId As Integer, ByVal control As GUIControl, ByVal actionType As Action.ActionType)
         ' A non-numeric port makes CInt throw. The exception is dropped, Port keeps its old value,

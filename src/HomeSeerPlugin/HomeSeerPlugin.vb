@@ -82,7 +82,7 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
     Public Overrides Function Init() As Boolean
         Me.myClient =   Nothing
         Me.myCommon =   New HSPluginCommon(Me.GetID)
-        Return Me.Load(GUIGraphicsContext.Skin + "\HomeSeerMain.xml")
+        Return Me.Load(GUIGraphicsContext.Skin + HSPluginCommon.MainSkin)
     End Function
     Protected Overrides Sub OnClicked(ByVal controlId As Integer, ByVal control As GUIControl, ByVal actionType As Action.ActionType)
         ' This runs before each handler, so any status text a handler sets stays shown.
