@@ -24,10 +24,8 @@ Public Class FragmentXML
     ''' </summary>
     Public Function Find(ByRef Name As String) As String
         Dim Index       As Integer = Me.Index(Name)
-        Dim Val         As Pair
         If Index = -1 Then Return ""
-        Val = CType(myPairs.Item(Index), Pair)
-        Return Val.Second
+        Return CType(myPairs.Item(Index), Pair).Second
     End Function
     Public Function Name() As String
         Return myName
@@ -74,7 +72,7 @@ Public Class FragmentXML
                 Select Case (Reader.NodeType)
                     Case XmlNodeType.Element
                         myName = Reader.Name()
-                        If (Reader.HasAttributes = True) Then
+                        If (Reader.HasAttributes) Then
                             While Reader.MoveToNextAttribute()
                                 Me.Assign(Reader.Name, Reader.Value)
                             End While

@@ -57,7 +57,7 @@ Public Class HSPluginCommon
         Dialog.SetLabelAsInitialText(False)
         Dialog.Text = Initial
         Dialog.DoModal(myID)
-        If Not ((Dialog.IsConfirmed = True)) Then Return Initial
+        If Not Dialog.IsConfirmed Then Return Initial
         Return Dialog.Text
     End Function
     Public Property Host() As String

@@ -80,7 +80,7 @@ Public Class HSPluginConfig : Inherits GUIWindow
             End If
             If control Is buttonLimit Then
                 ' Enter "*" for all groups, or names between bars such as "|Lights|Music|".
-                Me.myCommon.Limit = Me.myCommon.EnterRequest("" & Me.myCommon.Limit)
+                Me.myCommon.Limit = Me.myCommon.EnterRequest(Me.myCommon.Limit)
             End If
         Catch Problem As Exception
         End Try
@@ -91,7 +91,7 @@ Public Class HSPluginConfig : Inherits GUIWindow
         Me.myCommon.ConfigLoad()
         ' The buttons show translated captions, not the current values.
         buttonHost.Label =      Me.myCommon("Host")
-        buttonPort.Label =      "" & Me.myCommon("Port")
+        buttonPort.Label =      Me.myCommon("Port")
         buttonLimit.Label =     Me.myCommon("Limit")
         MyBase.OnPageLoad()
     End Sub 'OnPageLoad

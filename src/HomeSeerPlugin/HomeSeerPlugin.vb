@@ -145,8 +145,7 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
             buttonGroups.Visible = True
             textStatus.Label = "OnButtonConnect"
         Catch Problem As SocketException
-            Dim Code =      Problem.ErrorCode.ToString()
-            Me.textStatus.Label =   "Connect failed " + Code
+            Me.textStatus.Label =   "Connect failed " + Problem.ErrorCode.ToString()
             ' Resetting to Nothing makes the next button click try to connect again.
             Me.myClient =   Nothing
         Catch Problem As ArgumentOutOfRangeException
@@ -159,9 +158,9 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
         ' blocked ReadLine fail into its Catch.
         Me.myRunning =      False
         buttonConnect.Label =   Me.myCommon("-> <-")
-        If ((Me.myStream) IsNot Nothing) Then Me.myStream.Close()
+        If (Me.myStream IsNot Nothing) Then Me.myStream.Close()
         Me.myStream =       Nothing
-        If ((Me.myClient) IsNot Nothing) Then Me.myClient.Close()
+        If (Me.myClient IsNot Nothing) Then Me.myClient.Close()
         Me.myClient =       Nothing
         listVRs.Clear()
         ' This also removes "*". OnButtonConnect adds it back.
@@ -181,8 +180,7 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
             Case "*"
                 Return True
         End Select
-        Dim Name =      "|" + Group + "|"
-        Return Limits.Contains(Name)
+        Return Limits.Contains("|" + Group + "|")
     End Function
     Private Function FindGroup(ByRef Name As String) As Integer
         Dim Index       As Integer = 1
@@ -196,8 +194,7 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
         Return -1
     End Function
     Private Function ListLabel(ByRef List As Collection, ByRef Index As Integer) As String
-        Dim Item =  CType(List.Item(Index), GUIListItem)
-        Return Item.Label
+        Return CType(List.Item(Index), GUIListItem).Label
     End Function
     Private Sub OnGroupClick()
         Dim Selected =  Me.SelectGroup()
@@ -261,7 +258,7 @@ Public Class HomeSeerPlugin : Inherits GUIWindow : Implements ISetupForm
     Private Sub ThreadListener(ByVal Given As Object)
         Dim Reader =    CType(Given, StreamReader)
         Dim Line As String
-        While Not (Me.myRunning = False)
+        While Me.myRunning
             Try
                 Line =      Reader.ReadLine()
                 SyncLock Me.myLock
